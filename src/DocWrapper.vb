@@ -121,7 +121,7 @@ Friend Module DocWrapper
 			End Set
 		End Property
 		
-		Friend WriteOnly Property DOSPathRel(ByVal RelativeToDoc As clsDocWrapperLite) As String
+		Default Friend WriteOnly Property DOSPathRel(ByVal RelativeToDoc As clsDocWrapperLite) As String
 			Set(ByVal nDOSPath As String)
 				' can handle abs or paths relative to
 				' currently relative to the current ACTIVE document - limitations!!!!
