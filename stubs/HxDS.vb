@@ -231,6 +231,6 @@ Public Class HxCollection
     Public Sub MergeIndex()
         Dim records As List(Of String()) = Registrations.Read()
         records.Add({"merge", mNamespace})
-        Write(records)
+        Registrations.Write(records)
     End Sub
 End Class
