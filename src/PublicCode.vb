@@ -31,12 +31,14 @@ Friend Module PublicCode
       Try
          Try
             configReader = New System.Configuration.AppSettingsReader
-            strLogFile = CStr(configReader.GetValue("cyreNia.logFilePath", GetType(String)))
+            Try
+               strLogFile = CStr(configReader.GetValue("cyreNia.logFilePath", GetType(String)))
+            Catch ex As Exception
+               strLogFile = ""
+            End Try
             blnAlwaysSucceed = CBool(configReader.GetValue("cyreNia.alwaysSucceed", GetType(Boolean)))
          Catch ex As Exception
             ' assume that it just means the value isn't in the config file
-            strLogFile = ""
-            ' Any failure resets both values, even a log path that was already read.
             blnAlwaysSucceed = False
          End Try
 
@@ -120,8 +122,8 @@ Friend Module PublicCode
                   Dc.MergeIndex = True
                End If
 
-               ' Remove the current switch from strCommand
-               strCommand = Replace(strCommand, strSwitch, "")
+               ' Remove the current switch from strCommand, keeping the spaces around it
+               strCommand = Left(strCommand, intSlashPos) & Mid(strCommand, intNextSpacePos)
 
             End If
 

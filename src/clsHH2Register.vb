@@ -601,6 +601,7 @@ Friend Class clsHH2Register
                             objHxRegisterSession = Nothing
                             objHxRegister = Nothing
                             objHxFilters = Nothing
+                            strNextAction = ""
                         End Try
                     Loop
                 End If
@@ -761,6 +762,7 @@ Friend Class clsHH2Register
 
                 objStreamReader = New IO.StreamReader(docLink.DOSPath)
                 strFileSource = CStr(objStreamReader.ReadToEnd())
+                objStreamReader.Close()
                 ' The DOCTYPE is cut out before parsing, and XmlResolver is set to Nothing, so
                 ' that no external DTD or entity is fetched while loading. The cut runs from
                 ' "<!DOCTYPE" to the first ">" after it: if it starts at position 40 and that ">"
@@ -915,8 +917,9 @@ Friend Class clsHH2Register
         End If
         If mstrNamespace <> "" And mstrUniqueID = "" Then
             ' The unique ID is the title file path up to its first ".": "C:\Docs\Help.HxS" gives
-            ' "C:\Docs\Help". A dot earlier in the path ends it there.
-            mstrUniqueID = Left(mstrTitleFile, InStr(1, mstrTitleFile, ".") - 1)
+            ' "C:\Docs\Help". A dot earlier in the path ends it there; with no dot it is the whole
+            ' path, and with no title file it stays empty.
+            mstrUniqueID = Left(mstrTitleFile, InStr(1, mstrTitleFile & ".", ".") - 1)
         End If
 
     End Sub

@@ -26,12 +26,13 @@ Friend Class ProgramFolder
     End Function
 
     ''' <summary>
-    ''' Writes CyreNia.exe.config with both settings.
+    ''' Writes CyreNia.exe.config with the settings given; Nothing leaves that key out.
     ''' </summary>
     Public Sub Settings(ByVal logFilePath As String, ByVal alwaysSucceed As String)
         IO.File.WriteAllText(File("CyreNia.exe.config"), "<configuration><appSettings>" &
-            "<add key=""cyreNia.logFilePath"" value=""" & logFilePath & """ />" &
-            "<add key=""cyreNia.alwaysSucceed"" value=""" & alwaysSucceed & """ /></appSettings></configuration>")
+            If(logFilePath Is Nothing, "", "<add key=""cyreNia.logFilePath"" value=""" & logFilePath & """ />") &
+            If(alwaysSucceed Is Nothing, "", "<add key=""cyreNia.alwaysSucceed"" value=""" & alwaysSucceed & """ />") &
+            "</appSettings></configuration>")
     End Sub
 
     ''' <summary>

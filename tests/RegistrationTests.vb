@@ -8,9 +8,9 @@ Option Explicit On
 ''' </summary>
 Public Class RegistrationTests
 
-    Private Shared Sub RegisterExample(ByVal folder As ProgramFolder, Optional ByVal switches As String = "")
+    Private Shared Sub RegisterExample(ByVal folder As ProgramFolder, Optional ByVal arguments As String = "child.HxC")
         Assert.Equal(0, folder.Run("parent.HxC").ExitCode)
-        Assert.Equal(0, folder.Run(switches & " child.HxC").ExitCode)
+        Assert.Equal(0, folder.Run(arguments).ExitCode)
     End Sub
 
     <Fact>
@@ -35,13 +35,19 @@ Public Class RegistrationTests
                 Assert.Equal(0, folder.Registered(kind, "Example.Child"))
             Next
             Assert.Equal(1, folder.Registered("namespace", "Example.Parent"))
+            ' A namespace name alone is enough to remove the namespace.
+            folder.HxC("name.HxC", "NamespaceName", "Example.Parent")
+            Assert.Equal(0, folder.Run("-n name.HxC").ExitCode)
+            Assert.Equal(0, folder.Registered("namespace", "Example.Parent"))
         End Using
     End Sub
 
     <Fact>
     Public Sub MergesThisNamespaceAndParentsAfterRegisterButOnlyParentsAfterRemove()
         Using folder As New ProgramFolder
-            RegisterExample(folder, "-m")
+            ' A switch's letters inside the file name stay part of the name.
+            IO.File.Copy(folder.File("child.HxC"), folder.File("child-merged.HxC"))
+            RegisterExample(folder, "-m child-merged.HxC")
             Assert.Equal(1, folder.Registered("merge", "Example.Child"))
             Assert.Equal(1, folder.Registered("merge", "Example.Parent"))
             Assert.Equal(0, folder.Run("-npftm child.HxC").ExitCode)
