@@ -114,7 +114,7 @@ Friend Module PublicCode
                   blnRemove = True
                End If
                If InStr(strSwitch, "t", CompareMethod.Text) > 0 Then
-                  Dc.RemoveTilte = True
+                  Dc.RemoveTitle = True
                   blnRemove = True
                End If
                ' merge index is the opposite of replace only

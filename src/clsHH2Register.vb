@@ -107,7 +107,7 @@ Friend Class clsHH2Register
 		End Set
 	End Property
 	
-	Friend WriteOnly Property RemoveTilte() As Boolean
+	Friend WriteOnly Property RemoveTitle() As Boolean
 		Set(ByVal value As Boolean)
 			mblnRemoveTitle = value
 		End Set
