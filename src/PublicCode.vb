@@ -5,7 +5,6 @@ Option Explicit On
 Imports System
 Imports System.Diagnostics
 Imports System.Windows.Forms
-Imports HH2Register
 
 Friend Module PublicCode
 
@@ -19,11 +18,9 @@ Friend Module PublicCode
       Dim blnRemove As Boolean
       Dim intSlashPos As Int32
       Dim intNextSpacePos As Int32
-      Dim intCurrentPos As Int32
       Dim Dc As New clsHH2Register
       Dim strCommand As String
       Dim strSwitch As String
-      Dim strWork As String
       Dim strFileName As String
       Dim strLogFile As String = ""
       Dim configReader As Object

@@ -726,7 +726,6 @@ Friend Class clsHH2Register
         Dim xniRoot As Xml.XmlNode
         Dim xniHelpCollection As Xml.XmlNode
         Dim xatAttribute As Xml.XmlAttribute
-        Dim lngAttributeUpperBound As Integer
         Dim docHxC As DocWrapper.clsDocWrapperLite
         Dim docLink As DocWrapper.clsDocWrapperLite
         Dim docFilter As DocWrapper.clsDocWrapperLite
@@ -761,7 +760,7 @@ Friend Class clsHH2Register
                 System.Diagnostics.Trace.WriteLine("Reading: " & docLink.DOSPath)
 
                 objStreamReader = New IO.StreamReader(docLink.DOSPath)
-                strFileSource = CStr(objStreamReader.ReadToEnd())
+                strFileSource = objStreamReader.ReadToEnd()
                 objStreamReader.Close()
                 ' The DOCTYPE is cut out before parsing, and XmlResolver is set to Nothing, so
                 ' that no external DTD or entity is fetched while loading. The cut runs from
@@ -792,7 +791,6 @@ Friend Class clsHH2Register
                                 strName = ""
                                 strValue = ""
 
-                                lngAttributeUpperBound = xniHelpCollection.Attributes.Count
                                 For Each xatAttribute In xniHelpCollection.Attributes
                                     Select Case LCase(xatAttribute.Name)
                                         Case "name"
