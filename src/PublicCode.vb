@@ -125,7 +125,7 @@ Friend Module PublicCode
             End If
 
             ' Get the file name
-            strFileName = Trim(Replace(strCommand, Chr(34), ""))
+            strFileName = Trim(Replace(strCommand, ControlChars.Quote, ""))
 
             ' make sure we got the .hxc extension
             If LCase(Right(strFileName, 3)) <> "hxc" Then
