@@ -18,7 +18,7 @@ Friend Module PublicCode
       Dim blnRemove As Boolean
       Dim intSlashPos As Int32
       Dim intNextSpacePos As Int32
-      Dim Dc As New clsHH2Register
+      Dim objHH2Register As New clsHH2Register
       Dim strCommand As String
       Dim strSwitch As String
       Dim strFileName As String
@@ -99,24 +99,24 @@ Friend Module PublicCode
                ' Letters are matched anywhere in the switch, so "-np" sets both; any of n, p, f or
                ' t selects Remove, while m alone still registers.
                If InStr(strSwitch, "n", CompareMethod.Text) > 0 Then
-                  Dc.RemoveNamespace = True
+                  objHH2Register.RemoveNamespace = True
                   blnRemove = True
                End If
                If InStr(strSwitch, "p", CompareMethod.Text) > 0 Then
-                  Dc.RemovePlugIns = True
+                  objHH2Register.RemovePlugIns = True
                   blnRemove = True
                End If
                If InStr(strSwitch, "f", CompareMethod.Text) > 0 Then
-                  Dc.RemoveFilters = True
+                  objHH2Register.RemoveFilters = True
                   blnRemove = True
                End If
                If InStr(strSwitch, "t", CompareMethod.Text) > 0 Then
-                  Dc.RemoveTitle = True
+                  objHH2Register.RemoveTitle = True
                   blnRemove = True
                End If
                ' merge index is the opposite of replace only
                If InStr(strSwitch, "m", CompareMethod.Text) > 0 Then
-                  Dc.MergeIndex = True
+                  objHH2Register.MergeIndex = True
                End If
 
                ' Remove the current switch from strCommand, keeping the spaces around it
@@ -133,13 +133,13 @@ Friend Module PublicCode
                Trace.WriteLine("Fatal Error: cyreNia can only be used with .HxC files")
             Else
 
-               blnResult = Dc.ReadHxC(strFileName)
+               blnResult = objHH2Register.ReadHxC(strFileName)
 
                If blnResult Then
                   If blnRemove = True Then
-                     blnResult = Dc.Remove
+                     blnResult = objHH2Register.Remove
                   Else
-                     blnResult = Dc.Register
+                     blnResult = objHH2Register.Register
                   End If
                Else
                   Trace.WriteLine("Fatal Error: No valid registration details found in " & strFileName)
@@ -153,7 +153,7 @@ Friend Module PublicCode
             blnResult = False
          End If
 
-         Dc = Nothing
+         objHH2Register = Nothing
       Catch ex As Exception
          blnResult = False
          Trace.WriteLine(ex.Message)      ' Just write out the exception message to the error log    

@@ -123,7 +123,7 @@ Friend Class clsHH2Register
 	''' Returns False if any step failed; earlier successful steps stay committed.
 	''' </summary>
 	Friend Function Register() As Boolean
-        Dim strNextAction As String = ""
+        Dim strTransactionId As String = ""
         Dim blnSuccess As Boolean = True
         Dim objHxRegisterSession As Object = Nothing
         Dim objHxRegister As Object = Nothing
@@ -161,7 +161,7 @@ Friend Class clsHH2Register
                 ' CreateTransaction is passed an empty string; a non-empty result marks an open
                 ' transaction, and the Catch and Else branches revert only in that case, because a
                 ' failure in CreateObject leaves nothing to revert.
-                strNextAction = objHxRegisterSession.CreateTransaction(strNextAction)
+                strTransactionId = objHxRegisterSession.CreateTransaction(strTransactionId)
 
                 objHxRegister = objHxRegisterSession.GetRegistrationObject(HxRegisterSession_IHxRegister)
                 objHxRegister.RegisterNamespace(mstrNamespace, mstrCollection, mstrDescription)
@@ -176,7 +176,7 @@ Friend Class clsHH2Register
             System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
             System.Diagnostics.Trace.WriteLine(ex.Message)
 
-            If strNextAction <> "" Then
+            If strTransactionId <> "" Then
                 objHxRegisterSession.RevertTransaction()
             End If
 
@@ -186,7 +186,7 @@ Friend Class clsHH2Register
             objHxRegister = Nothing
             ' The reset in Finally guarantees the next step starts without an open transaction
             ' marker, whatever happened here.
-            strNextAction = ""
+            strTransactionId = ""
         End Try
 
 
@@ -194,7 +194,7 @@ Friend Class clsHH2Register
             strAction = "Register help file: " & mstrTitleFile
             If mstrTitleFile <> "" Then
                 objHxRegisterSession = CreateObject("HxDS.HxRegisterSession")
-                strNextAction = objHxRegisterSession.CreateTransaction(strNextAction)
+                strTransactionId = objHxRegisterSession.CreateTransaction(strTransactionId)
 
                 objHxRegister = objHxRegisterSession.GetRegistrationObject(HxRegisterSession_IHxRegister)
 
@@ -221,7 +221,7 @@ Friend Class clsHH2Register
             System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
             System.Diagnostics.Trace.WriteLine(ex.Message)
 
-            If strNextAction <> "" Then
+            If strTransactionId <> "" Then
                 objHxRegisterSession.RevertTransaction()
             End If
 
@@ -229,7 +229,7 @@ Friend Class clsHH2Register
         Finally
             objHxRegisterSession = Nothing
             objHxRegister = Nothing
-            strNextAction = ""
+            strTransactionId = ""
         End Try
 
 
@@ -245,7 +245,7 @@ Friend Class clsHH2Register
                     Try
                         strAction = "Register filter: " & CType(enumFilters.Key, String)
                         objHxRegisterSession = CreateObject("HxDS.HxRegisterSession")
-                        strNextAction = objHxRegisterSession.CreateTransaction(strNextAction)
+                        strTransactionId = objHxRegisterSession.CreateTransaction(strTransactionId)
 
                         objHxRegister = objHxRegisterSession.GetRegistrationObject(HxRegisterSession_IHxRegister)
                         ' Filters can only be added to a namespace that exists, so a namespace
@@ -262,20 +262,20 @@ Friend Class clsHH2Register
 
                             System.Diagnostics.Trace.WriteLine("Succeeded: " & strAction)
                         Else
-                            If strNextAction <> "" Then
+                            If strTransactionId <> "" Then
                                 objHxRegisterSession.RevertTransaction()
                             End If
 
                             System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                             System.Diagnostics.Trace.WriteLine(mstrNamespace & " is not a namespace")
                             blnSuccess = False
-                            strNextAction = ""
+                            strTransactionId = ""
                         End If
                     Catch ex As System.Exception
                         System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                         System.Diagnostics.Trace.WriteLine(ex.Message)
 
-                        If strNextAction <> "" Then
+                        If strTransactionId <> "" Then
                             objHxRegisterSession.RevertTransaction()
                         End If
 
@@ -284,7 +284,7 @@ Friend Class clsHH2Register
                         objHxRegisterSession = Nothing
                         objHxRegister = Nothing
                         objHxFilters = Nothing
-                        strNextAction = ""
+                        strTransactionId = ""
                     End Try
 
                 Loop
@@ -310,7 +310,7 @@ Friend Class clsHH2Register
 
                     Try
                         objHxRegisterSession = CreateObject("HxDS.HxRegisterSession")
-                        strNextAction = objHxRegisterSession.CreateTransaction(strNextAction)
+                        strTransactionId = objHxRegisterSession.CreateTransaction(strTransactionId)
 
                         objHxRegister = objHxRegisterSession.GetRegistrationObject(HxRegisterSession_IHxRegister)
                         ' Plugging in needs both the parent namespace and this namespace to exist;
@@ -327,7 +327,7 @@ Friend Class clsHH2Register
 
                             System.Diagnostics.Trace.WriteLine("Succeeded: " & strAction)
                         Else
-                            If strNextAction <> "" Then
+                            If strTransactionId <> "" Then
                                 objHxRegisterSession.RevertTransaction()
                             End If
 
@@ -340,13 +340,13 @@ Friend Class clsHH2Register
                                 System.Diagnostics.Trace.WriteLine(CType(enumPlugIns.Key, String) & " is not a namespace")
                             End If
                             blnSuccess = False
-                            strNextAction = ""
+                            strTransactionId = ""
                         End If
                     Catch ex As System.Exception
                         System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                         System.Diagnostics.Trace.WriteLine(ex.Message)
 
-                        If strNextAction <> "" Then
+                        If strTransactionId <> "" Then
                             objHxRegisterSession.RevertTransaction()
                         End If
 
@@ -355,7 +355,7 @@ Friend Class clsHH2Register
                         objHxRegisterSession = Nothing
                         objHxRegister = Nothing
                         objHxPlugIn = Nothing
-                        strNextAction = ""
+                        strTransactionId = ""
                     End Try
 
                 Loop
@@ -453,7 +453,7 @@ Friend Class clsHH2Register
     ''' Returns False if any enabled step failed; steps that succeeded before it stay committed.
     ''' </summary>
     Friend Function Remove() As Boolean
-        Dim strNextAction As String = ""
+        Dim strTransactionId As String = ""
         Dim blnSuccess As Boolean = True
         Dim objHxRegisterSession As Object = Nothing
         Dim objHxRegister As Object = Nothing
@@ -493,7 +493,7 @@ Friend Class clsHH2Register
                         Try
                             strAction = "Unplug from namespace: " & CType(enumPlugIns.Key, String)
                             objHxRegisterSession = CreateObject("HxDS.HxRegisterSession")
-                            strNextAction = objHxRegisterSession.CreateTransaction(strNextAction)
+                            strTransactionId = objHxRegisterSession.CreateTransaction(strTransactionId)
 
                             objHxRegister = objHxRegisterSession.GetRegistrationObject(HxRegisterSession_IHxRegister)
 
@@ -509,7 +509,7 @@ Friend Class clsHH2Register
 
                                 System.Diagnostics.Trace.WriteLine("Succeeded: " & strAction)
                             Else
-                                If strNextAction <> "" Then
+                                If strTransactionId <> "" Then
                                     objHxRegisterSession.RevertTransaction()
                                 End If
 
@@ -520,13 +520,13 @@ Friend Class clsHH2Register
                                     System.Diagnostics.Trace.WriteLine(CType(enumPlugIns.Key, String) & " is not a namespace")
                                 End If
                                 blnSuccess = False
-                                strNextAction = ""
+                                strTransactionId = ""
                             End If
                         Catch ex As System.Exception
                             System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                             System.Diagnostics.Trace.WriteLine(ex.Message)
 
-                            If strNextAction <> "" Then
+                            If strTransactionId <> "" Then
                                 objHxRegisterSession.RevertTransaction()
                             End If
 
@@ -535,7 +535,7 @@ Friend Class clsHH2Register
                             objHxRegisterSession = Nothing
                             objHxRegister = Nothing
                             objHxPlugIn = Nothing
-                            strNextAction = ""
+                            strTransactionId = ""
                         End Try
 
                     Loop
@@ -563,7 +563,7 @@ Friend Class clsHH2Register
                         Try
                             strAction = "Remove filter: " & CType(enumFilters.Key, String)
                             objHxRegisterSession = CreateObject("HxDS.HxRegisterSession")
-                            strNextAction = objHxRegisterSession.CreateTransaction(strNextAction)
+                            strTransactionId = objHxRegisterSession.CreateTransaction(strTransactionId)
 
                             objHxRegister = objHxRegisterSession.GetRegistrationObject(HxRegisterSession_IHxRegister)
                             If objHxRegister.IsNamespace(mstrNamespace) Then
@@ -578,21 +578,21 @@ Friend Class clsHH2Register
 
                                 System.Diagnostics.Trace.WriteLine("Succeeded: " & strAction)
                             Else
-                                If strNextAction <> "" Then
+                                If strTransactionId <> "" Then
                                     objHxRegisterSession.RevertTransaction()
                                 End If
 
                                 System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                                 System.Diagnostics.Trace.WriteLine(mstrNamespace & " is not a namespace")
                                 blnSuccess = False
-                                strNextAction = ""
+                                strTransactionId = ""
                             End If
 
                         Catch ex As System.Exception
                             System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                             System.Diagnostics.Trace.WriteLine(ex.Message)
 
-                            If strNextAction <> "" Then
+                            If strTransactionId <> "" Then
                                 objHxRegisterSession.RevertTransaction()
                             End If
 
@@ -601,7 +601,7 @@ Friend Class clsHH2Register
                             objHxRegisterSession = Nothing
                             objHxRegister = Nothing
                             objHxFilters = Nothing
-                            strNextAction = ""
+                            strTransactionId = ""
                         End Try
                     Loop
                 End If
@@ -611,7 +611,7 @@ Friend Class clsHH2Register
                 System.Diagnostics.Trace.WriteLine(ex.Message)
 
                 blnSuccess = False
-                strNextAction = ""
+                strTransactionId = ""
             Finally
                 enumFilters = Nothing
             End Try
@@ -623,7 +623,7 @@ Friend Class clsHH2Register
                 ' Without a unique ID the step is skipped and counts as success.
                 If mstrUniqueID <> "" Then
                     objHxRegisterSession = CreateObject("HxDS.HxRegisterSession")
-                    strNextAction = objHxRegisterSession.CreateTransaction(strNextAction)
+                    strTransactionId = objHxRegisterSession.CreateTransaction(strTransactionId)
 
                     objHxRegister = objHxRegisterSession.GetRegistrationObject(HxRegisterSession_IHxRegister)
                     ' The title is removed only if its namespace exists; a missing namespace
@@ -636,14 +636,14 @@ Friend Class clsHH2Register
 
                         System.Diagnostics.Trace.WriteLine("Succeeded: " & strAction)
                     Else
-                        If strNextAction <> "" Then
+                        If strTransactionId <> "" Then
                             objHxRegisterSession.RevertTransaction()
                         End If
 
                         System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                         System.Diagnostics.Trace.WriteLine(mstrNamespace & " is not a namespace")
                         blnSuccess = False
-                        strNextAction = ""
+                        strTransactionId = ""
                     End If
                 End If
 
@@ -651,7 +651,7 @@ Friend Class clsHH2Register
                 System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                 System.Diagnostics.Trace.WriteLine(ex.Message)
 
-                If strNextAction <> "" Then
+                If strTransactionId <> "" Then
                     objHxRegisterSession.RevertTransaction()
                 End If
 
@@ -659,7 +659,7 @@ Friend Class clsHH2Register
             Finally
                 objHxRegisterSession = Nothing
                 objHxRegister = Nothing
-                strNextAction = ""
+                strTransactionId = ""
             End Try
         End If
 
@@ -669,7 +669,7 @@ Friend Class clsHH2Register
                 strAction = "Remove namespace: " & mstrNamespace
                 If mstrNamespace <> "" Then
                     objHxRegisterSession = CreateObject("HxDS.HxRegisterSession")
-                    strNextAction = objHxRegisterSession.CreateTransaction(strNextAction)
+                    strTransactionId = objHxRegisterSession.CreateTransaction(strTransactionId)
 
                     objHxRegister = objHxRegisterSession.GetRegistrationObject(HxRegisterSession_IHxRegister)
                     If objHxRegister.IsNamespace(mstrNamespace) Then
@@ -680,14 +680,14 @@ Friend Class clsHH2Register
 
                         System.Diagnostics.Trace.WriteLine("Succeeded: " & strAction)
                     Else
-                        If strNextAction <> "" Then
+                        If strTransactionId <> "" Then
                             objHxRegisterSession.RevertTransaction()
                         End If
 
                         System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                         System.Diagnostics.Trace.WriteLine(mstrNamespace & " is not a namespace")
                         blnSuccess = False
-                        strNextAction = ""
+                        strTransactionId = ""
                     End If
                 End If
 
@@ -695,7 +695,7 @@ Friend Class clsHH2Register
                 System.Diagnostics.Trace.WriteLine("Failed: " & strAction)
                 System.Diagnostics.Trace.WriteLine(ex.Message)
 
-                If strNextAction <> "" Then
+                If strTransactionId <> "" Then
                     objHxRegisterSession.RevertTransaction()
                 End If
 
@@ -703,7 +703,7 @@ Friend Class clsHH2Register
             Finally
                 objHxRegisterSession = Nothing
                 objHxRegister = Nothing
-                strNextAction = ""
+                strTransactionId = ""
             End Try
         End If
 
@@ -728,7 +728,7 @@ Friend Class clsHH2Register
         Dim xatAttribute As Xml.XmlAttribute
         Dim docHxC As DocWrapper.clsDocWrapperLite
         Dim docLink As DocWrapper.clsDocWrapperLite
-        Dim docFilter As DocWrapper.clsDocWrapperLite
+        Dim docProgram As DocWrapper.clsDocWrapperLite
         Dim strName As String
         Dim strValue As String
         Dim strDescription As String = ""
@@ -744,18 +744,18 @@ Friend Class clsHH2Register
         Dim objStreamReader As IO.StreamReader
         Dim intStartPos As Integer, intEndPos As Integer
 
-        docFilter = New DocWrapper.clsDocWrapperLite
+        docProgram = New DocWrapper.clsDocWrapperLite
         blnHasToolData = False
 
         Try
             Try
 
-                docFilter.DOSPath = System.Reflection.Assembly.GetExecutingAssembly().Location
+                docProgram.DOSPath = System.Reflection.Assembly.GetExecutingAssembly().Location
                 docLink = New DocWrapper.clsDocWrapperLite
 
                 ' docLink is the base against which every file-valued tool data entry below is
                 ' resolved.
-                docLink(docFilter) = strDOSPathHxC
+                docLink(docProgram) = strDOSPathHxC
 
                 System.Diagnostics.Trace.WriteLine("Reading: " & docLink.DOSPath)
 
@@ -899,7 +899,7 @@ Friend Class clsHH2Register
             docXML = Nothing
             docHxC = Nothing
             docLink = Nothing
-            docFilter = Nothing
+            docProgram = Nothing
         End Try
     End Function
 
